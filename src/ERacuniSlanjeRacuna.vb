@@ -77,6 +77,7 @@ Public Class ERacuniSlanjeRacuna
             .Add("StariElectronicID", GetType(String))
             .Add("OperaterNaziv", GetType(String))
             .Add("OperaterOIB", GetType(String))
+            .Add("IDOperater", GetType(Integer))
             ' The amount columns are non-null with a default of 0. Rows that never set them still
             ' give numbers to the expression column and to the Iznos written to the database.
             .Item("POPUST").AllowDBNull = False

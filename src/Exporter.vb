@@ -335,10 +335,10 @@ Public Class Exporter
                 End If
 
             Next
-            ' This is set only when every line is category O. When it is set, CreateSupplierParty
-            ' and CreateCustomerParty leave out PartyTaxScheme, so neither the seller nor the
-            ' buyer VAT identifier is written.
-            If stavkaIma100 And Not stavkaImaOsim100 Then jeOslobodjenPDV = True
+            ' This is True only when every line is category O, and is set anew for each document.
+            ' When it is True, CreateSupplierParty and CreateCustomerParty leave out
+            ' PartyTaxScheme, so neither the seller nor the buyer VAT identifier is written.
+            jeOslobodjenPDV = stavkaIma100 And Not stavkaImaOsim100
             ' Mixing category O lines with any other category is rejected outright. The VAT
             ' identifiers cannot be both present and absent on one invoice.
             If stavkaIma100 Then
@@ -1078,6 +1078,8 @@ Public Class Exporter
 
     Private Function CreateInvoiceLines() As List(Of InvoiceLine)
         Dim invoiceLines As New List(Of InvoiceLine)()
+        ' Discounts summed by an earlier export are dropped, so each export sums its own lines once.
+        mTablicaInvoicePopusti.Clear()
         Dim currency As String
         currency = mRedakRacun("VALUTA").ToString()
 
