@@ -540,7 +540,8 @@ Public Module Module1
     End Function
 
     Public Function SanitizeFileName(fileName As String) As String
-        Dim invalidChars As Char() = Path.GetInvalidFileNameChars()
+        ' Windows' invalid characters are added to this system's, so the name is the same everywhere.
+        Dim invalidChars As Char() = Path.GetInvalidFileNameChars().Union("""<>|:*?\").ToArray()
 
         Dim sanitizedFileName As String = fileName
 
