@@ -32,6 +32,8 @@ Public Class ExporterTests
         Dim invoice As XElement = Izvezi(NoviRacun(slanje, 7)).Root
 
         Assert.Equal(Inv + "Invoice", invoice.Name)
+        Assert.Equal({Cac, Cbc, Ext, HrExt}, {"cac", "cbc", "ext", "hrextac"}.Select(Function(p) invoice.GetNamespaceOfPrefix(p)))
+        Assert.Equal("urn:oasis:names:specification:ubl:schema:xsd:CommonSignatureComponents-2", invoice.GetNamespaceOfPrefix("sig").NamespaceName)
         Assert.Equal({"UBLExtensions", "ProfileID", "ID", "CopyIndicator", "IssueDate", "IssueTime", "DueDate", "InvoiceTypeCode",
                       "DocumentCurrencyCode", "AccountingSupplierParty", "AccountingCustomerParty", "Delivery", "PaymentMeans",
                       "TaxTotal", "LegalMonetaryTotal", "InvoiceLine", "InvoiceLine"},
