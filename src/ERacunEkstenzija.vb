@@ -378,8 +378,8 @@ Public Class ERacunEkstenzija
     End Function
     ''' <summary>
     ''' Fills the model from Redak instead of the database. The row must have every column read
-    ''' below. A missing column or a failed conversion stops the copy silently, leaving earlier
-    ''' fields already set and later ones unchanged.
+    ''' below. A missing column or a failed conversion stops the copy and is shown in a message box,
+    ''' leaving earlier fields already set and later ones unchanged.
     ''' </summary>
     Public Function PopuniDataRow() As Byte
         If Redak IsNot Nothing Then
@@ -417,6 +417,7 @@ Public Class ERacunEkstenzija
                     Me.Model.HRObracunPDVPoNaplati = kOpcijeTvrtka.HRObracunPDVPoNaplati
                 End If
             Catch ex As Exception
+                MsgBox("Došlo je do greške kod popunjavanja podataka !" & vbNewLine & "Opis greške : " & ex.Message)
             End Try
 
         End If

@@ -286,7 +286,7 @@ Public Class ERacuniSlanjeRacuna
             Catch ex As Exception
                 ' Rolling back also undoes the DELETE, so a failed INSERT leaves the earlier
                 ' record of a resend in place.
-                trans.Rollback()
+                If trans IsNot Nothing Then trans.Rollback()
                 MsgBox(ex.Message)
                 DodajRedakRacun = False
             Finally
@@ -312,9 +312,9 @@ Public Class ERacuniSlanjeRacuna
             End If
             fs = System.IO.File.Open(file_path, IO.FileMode.Create, IO.FileAccess.Write)
 
-            Dim strWriter As New System.IO.StreamWriter(fs)
-            strWriter.Write(strxml)
-            strWriter.Close()
+            Using strWriter As New System.IO.StreamWriter(fs)
+                strWriter.Write(strxml)
+            End Using
         Catch ex As Exception
             MsgBox(ex.Message)
             uradjen_zapis = False

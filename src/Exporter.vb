@@ -365,7 +365,7 @@ Public Class Exporter
         ' ApplyVatIdentifierRuleIfNeeded must follow both party builders.
         Dim strHRObracunPDVPoNaplati As String
         ' Dodavanje referenci na račun
-        CreateInvoiceReference(strHRObracunPDVPoNaplati)
+        If Not CreateInvoiceReference(strHRObracunPDVPoNaplati) Then Throw New InvalidOperationException(ErrorMessage)
 
         ' 1. Osnovni podaci o hrFiskData računu
         invoice.ID = mRedakRacun("BROJ_RACUNA").ToString() ' BR-HR-01
@@ -816,8 +816,8 @@ Public Class Exporter
     Private Function CreateInvoiceReference(ByRef HRObracunPDVPoNaplati As String) As Boolean
         Dim ok As Boolean = True
         Try
-            ' Any failure here is recorded in ErrorMessage, and the build carries on without
-            ' references.
+            ' Any failure here is recorded in ErrorMessage, and CreateHRUBLInvoice stops the export
+            ' with it.
             Dim Ekstenzija As New ERacunEkstenzija(kOpcijeLokalno.ConnectionString, mVrstaDokument, CInt(mRedakRacun("IDDokument")), Nothing)
             If Not String.IsNullOrEmpty(Ekstenzija.ReferencaProjekt) Then invoice.ProjectReference = New ProjectReference With {.ID = Ekstenzija.ReferencaProjekt}
             If Not String.IsNullOrEmpty(Ekstenzija.ReferencaNarudzbenica) Then invoice.OrderReference = New OrderReference With {.ID = Ekstenzija.ReferencaNarudzbenica}
@@ -830,8 +830,8 @@ Public Class Exporter
             ' row gives none (an empty ProfileID or a zero type code).
             If String.IsNullOrEmpty(Ekstenzija.ProfileID) Then invoice.ProfileID = "P1" Else invoice.ProfileID = Ekstenzija.ProfileID
             If Ekstenzija.InvoiceTypeCode <> 0 Then invoice.InvoiceTypeCode = Ekstenzija.InvoiceTypeCode.ToString Else invoice.InvoiceTypeCode = "380"
-            ' This is returned through ByRef. It stays Nothing if loading the extension data
-            ' fails, and in that case no HRObracunPDVPoNaplati extension is written.
+            ' This is returned through ByRef. It stays Nothing if the model holds none, and in
+            ' that case no HRObracunPDVPoNaplati extension is written.
             HRObracunPDVPoNaplati = Ekstenzija.HRObracunPDVPoNaplati?.ToString()
         Catch ex As Exception
             ErrorMessage = $"Greška pri dohvaćanju dodatnih podataka: {ex.Message}"

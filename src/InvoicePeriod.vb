@@ -8,7 +8,7 @@ Public Class InvoicePeriod
     <XmlIgnore>
     Public Property StartDate As Date?
     <XmlElement(ElementName:="StartDate", Namespace:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2", Order:=0)>
-    Public ReadOnly Property StartDateString As String
+    Public Property StartDateString As String
         Get
             If StartDate.HasValue Then
                 ' The invariant culture keeps the yyyy-MM-dd digits and hyphens the same
@@ -19,11 +19,15 @@ Public Class InvoicePeriod
                 Return Nothing
             End If
         End Get
+        ' The setter lets the XML serializer write the element and read it back into StartDate.
+        Set(value As String)
+            StartDate = If(String.IsNullOrEmpty(value), CType(Nothing, Date?), Date.ParseExact(value, "yyyy-MM-dd", CultureInfo.InvariantCulture))
+        End Set
     End Property
     <XmlIgnore>
     Public Property EndDate As Date?
     <XmlElement(ElementName:="EndDate", Namespace:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2", Order:=1)>
-    Public ReadOnly Property EndDateString As String
+    Public Property EndDateString As String
         Get
             If EndDate.HasValue Then
                 Return EndDate.Value.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
@@ -31,6 +35,9 @@ Public Class InvoicePeriod
                 Return Nothing
             End If
         End Get
+        Set(value As String)
+            EndDate = If(String.IsNullOrEmpty(value), CType(Nothing, Date?), Date.ParseExact(value, "yyyy-MM-dd", CultureInfo.InvariantCulture))
+        End Set
     End Property
 
     <XmlElement(ElementName:="Description", Namespace:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2", Order:=2)>

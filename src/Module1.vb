@@ -54,7 +54,7 @@ Public Module Module1
             'Not Subject to VAT
             _TablicaTaxType.Rows.Add("O", "HR:O", "VAT", "Zero rated", "Ne podliježe PDV-u")
         End If
-        Return Nothing
+        Return _TablicaTaxType
     End Function
 
     Public Function FormatXml(nesto As String) As String
@@ -347,7 +347,7 @@ Public Module Module1
         End If
 
         Dim ListaRedaka() As DataRow
-        ListaRedaka = kGlavna.TablaMjere.Select("Naziv = '" & NazivMjera & "'")
+        ListaRedaka = kGlavna.TablaMjere.Select("Naziv = '" & NazivMjera.Replace("'", "''") & "'")
 
         Dim vrati_vrijednost As Boolean
         ' Exactly one unit row must match. Zero or duplicate names count as not found.
@@ -367,7 +367,7 @@ Public Module Module1
 
         Dim vrati As Boolean = True
         Dim ListaRedaka() As DataRow
-        ListaRedaka = kGlavna.TablaMjere.Select("Naziv = '" & NazivMjera & "'")
+        ListaRedaka = kGlavna.TablaMjere.Select("Naziv = '" & NazivMjera.Replace("'", "''") & "'")
         ' With no single match or an empty XMLOznaka, the unit falls back to "H87". Every branch
         ' returns True.
         If ListaRedaka.Length = 1 Then

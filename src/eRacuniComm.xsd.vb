@@ -119,22 +119,22 @@ Public Class Item
     ''' </summary>
     <System.Xml.Serialization.XmlElementAttribute("Name",
        Namespace:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2",
-       Order:=0)>
+       Order:=1)>
     Public Property Name() As String
 
     <System.Xml.Serialization.XmlElementAttribute("Description",
        Namespace:="urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2",
-       Order:=1)>
+       Order:=0)>
     Public Property Description() As String
 
     <System.Xml.Serialization.XmlElementAttribute("SellersItemIdentification",
        Namespace:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2",
-       Order:=2)>
+       Order:=3)>
     Public Property SellersItemIdentification As ItemIdentification
 
     <System.Xml.Serialization.XmlElementAttribute("BuyersItemIdentification",
        Namespace:="urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2",
-       Order:=3)>
+       Order:=2)>
     Public Property BuyersItemIdentification As ItemIdentification
 
     <System.Xml.Serialization.XmlElementAttribute("StandardItemIdentification",

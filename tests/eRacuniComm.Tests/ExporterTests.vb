@@ -209,4 +209,17 @@ Public Class ExporterTests
         Assert.True(XNode.DeepEquals(invoice, XDocument.Load(datoteka).Root))
     End Sub
 
+    <Fact>
+    Public Sub ExportToXml_StavkaPoRedoslijeduShemeIRazdobljeSeCitaNatrag()
+        Dim stavka As XElement = XElement.Parse(Exporter.ExportToXml(New Item With {
+            .Name = "Usluga", .Description = "Opis", .SellersItemIdentification = New ItemIdentification With {.ID = "P1"},
+            .BuyersItemIdentification = New ItemIdentification With {.ID = "K1"}}))
+        Assert.Equal({"Description", "Name", "BuyersItemIdentification", "SellersItemIdentification"}, stavka.Elements().Select(Function(e) e.Name.LocalName))
+
+        Dim xml As String = Exporter.ExportToXml(New InvoicePeriod With {.StartDate = New Date(2026, 12, 1), .EndDate = New Date(2026, 12, 31)})
+        Assert.Equal({"2026-12-01", "2026-12-31"}, {"StartDate", "EndDate"}.Select(Function(k) XElement.Parse(xml).Element(Cbc + k).Value))
+        Dim razdoblje = CType(New Xml.Serialization.XmlSerializer(GetType(InvoicePeriod)).Deserialize(New StringReader(xml)), InvoicePeriod)
+        Assert.Equal({New Date(2026, 12, 1), New Date(2026, 12, 31)}, {razdoblje.StartDate.Value, razdoblje.EndDate.Value})
+    End Sub
+
 End Class
