@@ -22,7 +22,7 @@ Public Class EmbeddedDocumentBinaryObject
     ''' <summary>
     ''' XmlText writes Value as the element's text content instead of as a child element.
     ''' </summary>
-    <XmlText()> ' sadr?aj dodataka
+    <XmlText()> ' sadržaj dodataka
     Public Property Value As String
 End Class
 
@@ -43,7 +43,7 @@ Public Class OutgoingHeader
     <XmlElement(ElementName:="SupplierID")>
     Public Property SupplierID As String
     ''' <summary>
-    ''' 1 - ra?uni / 9 - nalog
+    ''' 1 - računi / 9 - nalog
     ''' </summary>
     <XmlElement(ElementName:="InvoiceType")>
     Public Property InvoiceType As Int32 = 1

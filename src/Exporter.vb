@@ -629,7 +629,7 @@ Public Class Exporter
     }
     End Function
 
-#Region "UBL EXTENTIONS "
+#Region "UBL EXTENSIONS"
 
     Private Function EnsureInvoiceExtensions() As UBLExtensions
         If invoice.UBLExtensions Is Nothing Then
