@@ -150,9 +150,9 @@ Public Class ERacuniSlanjeRacuna
     ''' Without an ERacuni instance (the parameterless constructor), sends are still written to
     ''' SQLite and POSLANO is still set, but nothing is mirrored.
     ''' </summary>
-    Public Sub New(ByVal m_eRacuniBAza As ERacuni)
+    Public Sub New(ByVal m_eRacuniBaza As ERacuni)
         InicijalizirajTablice()
-        eRacunBaza = m_eRacuniBAza
+        eRacunBaza = m_eRacuniBaza
     End Sub
 
     ''' <summary>
@@ -213,9 +213,9 @@ Public Class ERacuniSlanjeRacuna
 
                 End With
                 Dim uradjeno As Boolean = True
-                Dim ultimateID = command.ExecuteScalar
+                Dim lastInsertRowID = command.ExecuteScalar
                 Dim redoviDokument As DataRow()
-                If ultimateID IsNot Nothing AndAlso (Not ultimateID.Equals(DBNull.Value)) Then
+                If lastInsertRowID IsNot Nothing AndAlso (Not lastInsertRowID.Equals(DBNull.Value)) Then
                     If eRacunBaza IsNot Nothing Then
 
                         Dim red_dokument As DataRow
@@ -238,7 +238,7 @@ Public Class ERacuniSlanjeRacuna
 
                         ' ID is the SQLite rowid, which ties the in-memory row to the database
                         ' row.
-                        red_dokument("ID") = ultimateID
+                        red_dokument("ID") = lastInsertRowID
                         red_dokument("IDDokument") = redakRacun("IDDokument")
                         red_dokument("VrstaDokumenta") = VrstaDokument
                         red_dokument("StatusDokumenta") = StatusDokument

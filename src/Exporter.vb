@@ -522,19 +522,19 @@ Public Class Exporter
             Return
         End If
 
-        Dim hasCustomsSubtotal As Boolean = False
+        Dim hasExemptOrNotSubjectSubtotal As Boolean = False
         ' Only categories E and O trigger the HR copy of the tax totals. The check ignores case.
         For Each subtotal In tax.TaxSubtotal
             If subtotal?.TaxCategory IsNot Nothing Then
                 If String.Equals(subtotal.TaxCategory.ID, "E", StringComparison.OrdinalIgnoreCase) _
                     OrElse String.Equals(subtotal.TaxCategory.ID, "O", StringComparison.OrdinalIgnoreCase) Then
-                    hasCustomsSubtotal = True
+                    hasExemptOrNotSubjectSubtotal = True
                     Exit For
                 End If
             End If
         Next
 
-        If hasCustomsSubtotal = True Then
+        If hasExemptOrNotSubjectSubtotal = True Then
 
             If targetExtension Is Nothing Then
                 targetExtension = New UBLExtension()
@@ -854,18 +854,18 @@ Public Class Exporter
         End If
         supplierParty.Party.EndpointID = New EndpointID With {.SchemeID = "9934", .Value = ispravanOIB}
 
-        Dim ulicaImeIsection As String = String.Empty
+        Dim nazivUlice As String = String.Empty
         Dim kbr As String = String.Empty
         ' A configured AdresaKBR takes priority. The address is then used as the street name
         ' without any splitting.
         If kOpcijeTvrtka.AdresaKBR.Length > 0 Then
             kbr = kOpcijeTvrtka.AdresaKBR
-            ulicaImeIsection = kOpcijeTvrtka.Adresa
+            nazivUlice = kOpcijeTvrtka.Adresa
         Else
-            ulicaImeIsection = DajAdresaSubstring(kOpcijeTvrtka.Adresa, True)
+            nazivUlice = DajAdresaSubstring(kOpcijeTvrtka.Adresa, True)
             kbr = DajAdresaSubstring(kOpcijeTvrtka.Adresa, False)
             If kbr.Length > 0 Then
-                Dim ulicaTrimmed As String = ulicaImeIsection.TrimEnd()
+                Dim ulicaTrimmed As String = nazivUlice.TrimEnd()
 
                 If ulicaTrimmed.EndsWith(kbr, StringComparison.OrdinalIgnoreCase) Then
                     Dim indeksKbr As Integer = ulicaTrimmed.Length - kbr.Length
@@ -874,7 +874,7 @@ Public Class Exporter
                     ' start or follows a space, comma or hyphen. So with the number 12, "Ulica,
                     ' 12" becomes "Ulica", but "Ulica112" is left as it is.
                     If indeksKbr = 0 OrElse Char.IsWhiteSpace(ulicaTrimmed(indeksKbr - 1)) OrElse ulicaTrimmed(indeksKbr - 1) = ","c OrElse ulicaTrimmed(indeksKbr - 1) = "-"c Then
-                        ulicaImeIsection = ulicaTrimmed.Substring(0, indeksKbr).TrimEnd(" "c, ","c, "-"c)
+                        nazivUlice = ulicaTrimmed.Substring(0, indeksKbr).TrimEnd(" "c, ","c, "-"c)
                     End If
                 End If
             End If
@@ -896,7 +896,7 @@ Public Class Exporter
         supplierParty.Party.PartyLegalEntity = New PartyLegalEntity() With {.RegistrationName = kOpcijeTvrtka.NazivTvrtke}
         If kOpcijeTvrtka.eRacuniCompanyLegalForm.Length > 0 Then supplierParty.Party.PartyLegalEntity.CompanyLegalForm = kOpcijeTvrtka.eRacuniCompanyLegalForm
         supplierParty.Party.PostalAddress = New PostalAddress With {
-            .StreetName = ulicaImeIsection,
+            .StreetName = nazivUlice,
             .BuildingNumber = kbr,
             .CityName = kOpcijeTvrtka.Sjediste,
             .PostalZone = kOpcijeTvrtka.Posta,
