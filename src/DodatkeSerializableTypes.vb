@@ -1,6 +1,5 @@
 Imports System.Xml.Serialization
 Imports System.ComponentModel
-Imports System.ComponentModel.DataAnnotations
 ''' <summary>
 ''' The constructor presets encodingCode to base64, so Value is expected to hold base64 text.
 ''' </summary>

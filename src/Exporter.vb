@@ -129,7 +129,7 @@ Public Class Exporter
 
         Catch ex As Exception
             ErrorMessage = $"Greška pri serijalizaciji računa : {ex.Message}"
-            xmlResult = CStr(False)
+            xmlResult = "False"
         End Try
 
         Return xmlResult
@@ -1022,7 +1022,6 @@ Public Class Exporter
         If String.IsNullOrWhiteSpace(paymentMeansCode) Then paymentMeansCode = "30"
 
         placanje.PaymentMeansCode = paymentMeansCode
-        FormatDate(mRedakRacun("DATUM_PLACANJA"))
 
         Dim pozivNaBroj As String = mRedakRacun("POZIV_NA_BROJ").ToString().Trim()
         Dim model As String = mRedakRacun("MODEL").ToString().Trim()

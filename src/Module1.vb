@@ -1,7 +1,3 @@
-Imports System.Xml
-Imports System.Xml.Serialization
-Imports System.Reflection
-Imports System.ComponentModel.DataAnnotations
 Imports System.IO
 
 Public Module Module1
@@ -265,7 +261,7 @@ Public Module Module1
         For index As Short = 0 To 9 Step 1
             ' Each pass adds a digit, reduces modulo 10 (0 becomes 10), doubles, then reduces
             ' modulo 11. For a first digit of 3: 10+3=13, 13 mod 10=3, 3*2=6, 6 mod 11=6.
-            sum = sum + CInt(OIB.Substring(CInt(index), 1))
+            sum = sum + CInt(OIB.Substring(index, 1))
             sum = sum Mod 10
             If sum = 0 Then
                 sum = 10

@@ -1,5 +1,3 @@
-Imports System.ComponentModel.DataAnnotations
-
 ''' <summary>
 ''' mimeCode and filename serialize as attributes of the Attachment element itself, not of the
 ''' embedded binary object element.
